@@ -32,7 +32,7 @@ Public Class MakseandmikExp
     Private Sub Class_Initialize_Renamed()
         ' klassi ülesseadmine
         mProperties = VB6Helper.VB6Helper.CreateParams
-        SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.filt_ExcelMask, "", "")
+        SAFServFunctions.ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.strMakseandmikMask, "", "")
     End Sub
 
     Public Sub New()
@@ -116,7 +116,7 @@ resh:
         Err.Clear()
     End Function
 
-    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object
+    Public Function ImportData(ByVal SAFConnect As SAFTypeLibNET.ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
     End Function
 
     Public ReadOnly Property ImportFileMask As String Implements ISAFImportExportNET.ImportFileMask

@@ -31,9 +31,9 @@ Public Class TSDExp
 
   Private xmlValidationErrors As String
 
-  Property IsNETPlugin As Boolean
+  Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 
-  Property Mode As String
+  Property Mode As String Implements ISAFImportExportNET.Mode
 
   Private WriteOnly Property ISAFImportExportNET_Callback() As ISAFCallback Implements ISAFImportExportNET.Callback
     Set(ByVal value As ISAFCallback)
@@ -56,7 +56,7 @@ Public Class TSDExp
   Private Sub Class_Initialize_Renamed()
     mProperties = CreateParams()
 
-    ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.str_ExpDataFileName, "", "")
+    ParamsValue(mProperties, "FileMask") = UIStrings.SStr(UIStrings.safStrings.strTSDFileMask, "", "")
 
     InitializeXMLFieldCollection()
   End Sub
@@ -1591,8 +1591,8 @@ nextField:
     'EndRegion
     domOB.Save(FileName)
     ' mErrText holds the generic export error from the start of the method and is cleared only
-    ' here, after the file is saved. Every earlier jump to EndFunc is therefore reported as a
-    ' failure, with a more specific text where one was set.
+    ' here, after the file is saved, or after the person file is written. Every earlier jump to
+    ' EndFunc is therefore reported as a failure, with a more specific text where one was set.
     mErrText = ""
 
     'XSD skeemi vastu kontrollimine
@@ -1641,6 +1641,7 @@ TryAndSave:
       ' empty line and ignores it.
       DestFile.WriteLine(tmpFields)
       DestFile.Close()
+      mErrText = ""
 
     End If
 

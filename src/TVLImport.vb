@@ -114,7 +114,7 @@ Show_Err:
 
         Err.Clear()
     End Function
-    Public Shadows Function ExportData(SAFObject As ISAFObject, Selection As Object, FileName As String) As Object
+    Public Shadows Function ExportData(SAFObject As ISAFObject, Selection As Object, FileName As String) As Object Implements ISAFImportExportNET.ExportData
         ExportData = Nothing
     End Function
 

@@ -19,6 +19,8 @@ Module UIStrings
                 "Selline fail on juba olemas, kas kirjutada üle?")
         Map_Str(safStrings.msg_FolderNotFound, "TSD persons folder not found",
                 "TSD isikute andmete kaust on vale")
+        Map_Str(safStrings.str_ExpDataError, "Error on data export",
+                "Viga andmete ekspordil")
         Map_Str(safStrings.str_ErrXML, "Invalid XML structure",
                 "Vigane XMLi struktuur")
 

@@ -1,0 +1,31 @@
+-- One declaration of November 2026 (WPTSD_15 ID 1) with rows in every annex; the company ID 1 is the owner.
+insert into SAFOptions values (0, 'Owner', 'GRCompany', '1');
+insert into GRCompany values (1, '10000001', 'Firma OÜ', 'EE'), (2, 'US-77', 'Fund Inc', 'US');
+insert into EREmployee values (1, '38001010001', 'Mari', 'Maasikas'), (2, '39002020002', 'Jaan', 'Tamm');
+insert into WRPerson values (1, 1, 'EE', 1, null), (2, 2, 'EE', 0.5, 'EE');
+insert into WRIncome values (1, '10'), (2, '21');
+insert into WROECD values (1, '120');
+insert into WPTSD_15 values (1, '2026-11-30', 100, 0, 250, 80, 10);
+insert into WPTaxRetINF1_09 values (1, 2026, 11, 0), (2, 2026, 10, 0);
+insert into WPTaxRetINF1Row_09 (IDWPTaxRetINF1_09, IDGRCompany, V3, V7, V8, V9) values (1, 1, 'EST', 'ABC', 1200, 300), (2, 1, 'EST', 'OLD', 5, 5);
+insert into WPTSDL1_15 (IDWPTSD_15, IDWRPerson, IDWRIncome, c1030_Summa, c1040, c1100_Sm, c1170_Tm) values
+  (1, 1, 1, 1000, 1, 330, 200), (1, 1, 2, 500, 1, 165, 100);
+insert into WPTSDL1_15 (IDWPTSD_15, IDWRPerson, IDWRIncome, c1030_Summa, c1040, c1160_620, c1170_Tm) values (1, 2, 1, 800, 0.5, 50, 150);
+insert into WPTSDL1B_15 (IDWPTSD_15, IDWRPerson, IDWRIncome, c1330_Summa, c1340_Aasta, c1350_Kuu, c1360_Pohjus, c1470_610) values (1, 1, 1, 100, 2026, 10, '1', 20);
+insert into WPTSDL2_15 (IDWPTSD_15, IDWRPerson, IDWROECD, c2040_Summa, c2170_Tm) values (1, 2, 1, 300, 60);
+insert into WPTSDL2B_15 (IDWPTSD_15, IDWROECD, c2300_Kood, c2310_Nimi, c2330_Summa, c2340_Aasta, c2350_Kuu) values (1, 1, 'X1', 'John Smith', 40, 2026, 9);
+insert into WRTSD_15 values (1, 2026, 11);
+insert into WRTSDL2_2 (IDWRTSD_15, c2700_Kood, c2710_Nimi, c2720_RiikKood, c2760_ValiKood, c2770_Summa) values (1, 'F1', 'Fund Inc', 'US', '120', 1000);
+insert into WRTSDL3_4 (IDWRTSD_15, IDGRCompany, Type, c3x10_Vara) values (1, 1, 'Saamine', 70);
+insert into WPTSDL3_15 (ID, IDWPTSD_15, c3000_VKasum, c3900_Kasum) values (1, 1, 500, 20);
+insert into WPTSDL3_2_15 (IDWPTSDL3_15, IDGRCompany, IDWRIncome, c3070_Kpv, c3120_Tulu) values (1, 1, 1, '2026-11-05', 50);
+insert into WPTSDL4_15 (IDWPTSD_15, c4000_ElKulu) values (1, 10);
+insert into WPTSDL5_15 (IDWPTSD_15, c5000_Ki) values (1, 5);
+insert into WPTSDL6_15 (ID, IDWPTSD_15, c6000_TVahe) values (1, 1, 6);
+insert into WPTSDL6_140_15 (IDWPTSDL6_15, c6141_Kuu, c6142_Aasta, c6143_Summa) values (1, 11, 2026, 7);
+insert into WPTSDL6_200_15 (IDWPTSDL6_15, IDGRCompany, c6230_MSumma) values (1, 2, 8);
+insert into WPTSDL7_15 (ID, IDWPTSD_15, c7009_DivMadal, c7010_VmMaksust, c7600_Kasum) values (1, 1, 300, 700, 9);
+insert into WPTSDL7_100_15 (IDWPTSDL7_15, IDGRCompany, IDWROECD, c7130_VrSumma) values (1, 2, 1, 11);
+insert into WPTSDL7_200_15 (IDWPTSDL7_15, IDGRCompany, IDWROECD, c7250_Summa, c7212_LaenuSumma) values (1, 2, 1, 12, 13);
+insert into WRTSDL7_400_15 (IDWRTSD_15, IDGRCompany, c7410_AyhSmYleVm, c7471_Div) values (1, 1, 14, 15);
+insert into WRTSDL7_500_15 (IDWRTSD_15, IDGRCompany, c7510_AyhSm) values (1, 1, 16);
