@@ -113,8 +113,7 @@ Namespace Mellaria.SAF.Host
             Dim Pieces() As String = Regex.Split(SQL, "('(?:[^']|'')*')")
             For i As Integer = 0 To Pieces.Length - 1 Step 2
                 Dim Piece As String = Pieces(i)
-                If i < Pieces.Length - 1 Then Piece = Regex.Replace(Piece, "\+?\s*\bN$", Function(m) If(m.Value.StartsWith("+"), "||", ""))
-                If i < Pieces.Length - 1 Then Piece = Regex.Replace(Piece, "\+\s*$", "||")
+                If i < Pieces.Length - 1 Then Piece = Regex.Replace(Regex.Replace(Piece, "\bN$", ""), "\+\s*$", "||")
                 If i > 0 Then Piece = Regex.Replace(Piece, "^\s*\+", "||")
                 Piece = Regex.Replace(Piece, "with\s*\(nolock\)", "", RegexOptions.IgnoreCase)
                 Piece = Regex.Replace(Piece, "\bisnull\(", "ifnull(", RegexOptions.IgnoreCase)
