@@ -218,9 +218,8 @@ Public Class TSDExp
           Next
           DestFileStr.Close()
           ' The source file is copied, not moved, so it stays in the folder and is loaded again on
-          ' the next run. File.Copy without the overwrite flag raises an error when the .old file
-          ' already exists, and that ends the export.
-          File.Copy(filePath2, filePath2 & ".old")
+          ' the next run. The copy replaces the .old file of an earlier run.
+          File.Copy(filePath2, filePath2 & ".old", True)
         End If
       Next
       sFileName = ""
@@ -1665,11 +1664,14 @@ ErrorExit:
       mSAFObj = Nothing
     End If
 
+    If Not DestFileStr Is Nothing Then DestFileStr.Close()
+
     If tmpTSDExportType = "TSDGroup" Then
-      ' Rows loaded from .tsd files have no IDWRPerson. That is what lets this delete remove the
-      ' loaded L1 rows after every TSDGroup run, whether the export succeeded or not. L1 rows
-      ' linked to a person are kept.
-      mSAFConnect.ExecuteSQL("delete from WPTSDL1_15 where IDWPTSD_15=" & ID & " and IDWRPerson is null")
+      ' Rows loaded from .tsd files have no IDWRPerson. That is what lets these deletes remove the
+      ' loaded L1 and L2 rows of every selected declaration after every TSDGroup run, whether the
+      ' export succeeded or not. Rows linked to a person are kept.
+      mSAFConnect.ExecuteSQL("delete from WPTSDL1_15 where IDWPTSD_15 in (select T.ID from WPTSD_15 T where " & constr & ") and IDWRPerson is null")
+      mSAFConnect.ExecuteSQL("delete from WPTSDL2_15 where IDWPTSD_15 in (select T.ID from WPTSD_15 T where " & constr & ") and IDWRPerson is null")
     End If
 
     ' Success needs both texts to be empty. Without a callback, the result goes to the "Error"

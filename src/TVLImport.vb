@@ -63,7 +63,7 @@ Public Class TVLImport
         End If
         ' Option Compare Text makes this check ignore case, so ".XML" passes too.
         If Right(FileName, 4) <> ".xml" Then
-            GoTo Err_
+            Err.Raise(vbObjectError, , SStr(safStrings.str_ErrOpenFile))
         End If
         Dim sfile As System.IO.StreamReader
         Dim sdata As String = ""

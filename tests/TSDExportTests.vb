@@ -81,6 +81,14 @@ Public Class TSDExportTests
             Assert.Contains("X9", Root.Element("tsd_L2_0").Descendants("c2000_Kood").Select(Function(E) E.Value))
             Assert.True(File.Exists(Path.Combine(Folder, "a.tsd.old")))
             Assert.Equal(0L, Host.Scalar("select count(*) from WPTSDL1_15 where IDWRPerson is null"))
+
+            ' A second run over the same folder, for two declarations, leaves no loaded row behind.
+            Host.Connect.ExecuteSQL("insert into WPTSD_15 values (2, '2026-10-31', 0, 0, 0, 0, 0)")
+            Host.Messages.Clear()
+            Host.Export(Host.Plugin("TSDExport"), New Object() {1, 2}, "tsd.xml")
+            Assert.Equal({"Data exported successfully"}, Host.Messages)
+            Assert.Equal(0L, Host.Scalar("select count(*) from WPTSDL1_15 where IDWRPerson is null") +
+                             Host.Scalar("select count(*) from WPTSDL2_15 where IDWRPerson is null"))
         End Using
     End Sub
 

@@ -21,12 +21,16 @@ Public Class TVLImportTests
     End Sub
 
     <Fact>
-    Public Sub ProcedureErrorIsReportedAndNoConnectionReportsNothing()
+    Public Sub ProcedureErrorAndOtherFileAreReportedAndNoConnectionReportsNothing()
         Using Host As New TestHost
             Host.AddProcedure("WRPersonDisability_TVLImport", Procedure)
             File.WriteAllText(Host.FileIn("other.xml"), "<Other/>")
             Host.Plugin("TVLImport").ImportData(Host.Connect, Host.FileIn("other.xml"))
             Assert.Equal({"Not a TVL file" & vbCrLf}, Host.Messages)
+
+            File.WriteAllText(Host.FileIn("tvl.txt"), "<TVL/>")
+            Host.Plugin("TVLImport").ImportData(Host.Connect, Host.FileIn("tvl.txt"))
+            Assert.Equal(vbCrLf & "Error on open file!", Host.Messages.Last())
 
             Dim Plugin = Host.Plugin("TVLImport", WithCallback:=False)
             Plugin.ImportData(Nothing, Host.FileIn("other.xml"))
