@@ -73,9 +73,7 @@ Public Class TSDExp
   ''' </summary>
   Private Function ISAFImportExportNET_SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject _
       , ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
-    Dim res As Boolean
-    res = True
-    Return res
+    Return True
   End Function
   ''' <summary>
   ''' Builds the declaration for the selected document and saves it to FileName; in TSDPersons mode
@@ -85,7 +83,7 @@ Public Class TSDExp
   Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject,
                                                   ByVal Selection As Object,
                                                   ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
-    Dim Lines() As String
+    Dim Cols() As String
     Dim elExpDoc As XmlElement
     Dim elNode1, elNode2, elNode3, elNode4, elNode5, elNode6, elNode7 As XmlElement
     Dim xmlR As XmlReader
@@ -93,20 +91,19 @@ Public Class TSDExp
     Dim DestFile As StreamWriter
     Dim i As Integer
     Dim xmlNode As XmlNode
-    Dim DestFileStr As StreamReader
+    Dim SourceFileStr As StreamReader
     Dim sContent() As String
     Dim sContentStr As String
-    Dim LastCol As Integer
+    Dim LastLine As Integer
     Dim ExportXmls As Boolean
     Dim Docdate As Date
-    Dim KMaksjatkukuur As Integer
+    Dim AnnexRowID As Integer
     Dim tmpTSDExportType As String
-    Dim sFileName As String
-    Dim filePath2 As String
-    Dim tmpFields As String
+    Dim tsdFilePath As String
+    Dim tmpPersonFile As String
     Dim tmpField As String
-    Dim tmpFieldValue As String
-    Dim tmpUserID As String
+    Dim tsdFolder As String
+    Dim tmpPersonCode As String
     Dim ID As Integer
     Dim IDs As String = ""
     Dim SAFField As SAFTypeLibNET.ISAFField
@@ -157,8 +154,8 @@ Public Class TSDExp
 
 
     If tmpTSDExportType = "TSDGroup" Then
-      tmpFieldValue = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Wages", "TSDFolder", "")
-      If Not IO.Directory.Exists(tmpFieldValue) Then
+      tsdFolder = mSAFConnect.GetUserOption(mSAFConnect.UserID, "Wages", "TSDFolder", "")
+      If Not IO.Directory.Exists(tsdFolder) Then
         ' A missing folder stops the export with a message before any file is read.
         mCallback.MsgBox(1, UIStrings.SStr(UIStrings.safStrings.msg_FolderNotFound), MsgBoxStyle.OkOnly Or MsgBoxStyle.Exclamation)
         GoTo EndFunc
@@ -166,39 +163,39 @@ Public Class TSDExp
 
       ' Only files ending in ".tsd" are loaded, and under Option Compare Text the comparison
       ' ignores case.
-      For Each filePath2 In IO.Directory.GetFiles(tmpFieldValue)
-        If Right(filePath2, 4) = ".tsd" Then
+      For Each tsdFilePath In IO.Directory.GetFiles(tsdFolder)
+        If Right(tsdFilePath, 4) = ".tsd" Then
           ' The second argument lets the reader detect a byte order mark. Files written by the
           ' TSDPersons branch use the StreamWriter default UTF-8 encoding, which is read back the
           ' same way.
-          DestFileStr = New StreamReader(filePath2, True)
-          sContentStr = DestFileStr.ReadToEnd()
+          SourceFileStr = New StreamReader(tsdFilePath, True)
+          sContentStr = SourceFileStr.ReadToEnd()
           ' Records must be separated by CR LF; a file with bare LF line ends is read as one
           ' record.
           sContent = Split(sContentStr, vbCrLf)
-          LastCol = UBound(sContent)
-          For i = 0 To LastCol
+          LastLine = UBound(sContent)
+          For i = 0 To LastLine
             tmpField = Trim(sContent(i))
             ' Only lines starting with "#" are records, and everything else in the file is
             ' ignored. A "#" line tagged with anything other than #L1 or #L2 is also skipped.
             If Left(tmpField, 1) = "#" Then
-              Lines = Split(tmpField, vbTab)
+              Cols = Split(tmpField, vbTab)
               ' An #L1 record needs at least 21 tab-separated parts; a shorter line raises an
               ' index error and ends the export. The insert adds one row for each declaration
               ' matched by constr.
-              If Lines(0) = "#L1" Then
+              If Cols(0) = "#L1" Then
                 mSAFConnect.ExecuteSQL("insert into WPTSDL1_15 (IDWPTSD_15, c1000, c1010, c1020, c1030_Summa, c1040" & vbCrLf &
                                     "   , c1050, c1060_Smvm, c1070_TvpVah, c1080_KuumVah, c1090_KuumSuur" & vbCrLf &
                                     "   , c1100_Sm, c1110_Kp, c1120_Tkvm, c1130_Tk, c1140_Ttk" & vbCrLf &
                                     "   , c1160_610, c1160_620, c1160_630, c1160_640, c1170_Tm)" & vbCrLf &
-                                    "select T.ID, N'" & SqlText(Lines(1)) & "', N'" & SqlText(Lines(2)) & "', N'" & SqlText(Lines(3)) & "', " & SqlNumber(Lines(4)) & ", " & SqlNumber(Lines(5)) & vbCrLf &
-                                    "   , N'" & SqlText(Lines(6)) & "', " & SqlNumber(Lines(7)) & ", " & SqlNumber(Lines(8)) & ", " & SqlNumber(Lines(9)) & ", " & SqlNumber(Lines(10)) & vbCrLf &
-                                    "   , " & SqlNumber(Lines(11)) & ", " & SqlNumber(Lines(12)) & ", " & SqlNumber(Lines(13)) & ", " & SqlNumber(Lines(14)) & ", " & SqlNumber(Lines(15)) & vbCrLf &
-                                    "   , " & SqlNumber(Lines(16)) & ", " & SqlNumber(Lines(17)) & ", " & SqlNumber(Lines(18)) & ", " & SqlNumber(Lines(19)) & ", " & SqlNumber(Lines(20)) & vbCrLf &
+                                    "select T.ID, N'" & SqlText(Cols(1)) & "', N'" & SqlText(Cols(2)) & "', N'" & SqlText(Cols(3)) & "', " & SqlNumber(Cols(4)) & ", " & SqlNumber(Cols(5)) & vbCrLf &
+                                    "   , N'" & SqlText(Cols(6)) & "', " & SqlNumber(Cols(7)) & ", " & SqlNumber(Cols(8)) & ", " & SqlNumber(Cols(9)) & ", " & SqlNumber(Cols(10)) & vbCrLf &
+                                    "   , " & SqlNumber(Cols(11)) & ", " & SqlNumber(Cols(12)) & ", " & SqlNumber(Cols(13)) & ", " & SqlNumber(Cols(14)) & ", " & SqlNumber(Cols(15)) & vbCrLf &
+                                    "   , " & SqlNumber(Cols(16)) & ", " & SqlNumber(Cols(17)) & ", " & SqlNumber(Cols(18)) & ", " & SqlNumber(Cols(19)) & ", " & SqlNumber(Cols(20)) & vbCrLf &
                                     "from WPTSD_15 T with (nolock)" & vbCrLf &
                                     "where " & constr)
 
-              ElseIf Lines(0) = "#L2" Then
+              ElseIf Cols(0) = "#L2" Then
                 ' An #L2 record needs at least 19 tab-separated parts. Text columns are quoted
                 ' through SqlText and numeric ones pass through SqlNumber, so a non-numeric value
                 ' is stored as 0.
@@ -206,23 +203,22 @@ Public Class TSDExp
                                     "   , c2050, c2060, c2070_Smvm, c2080_TvpVah, c2090_KuumVah" & vbCrLf &
                                     "   , c2100_KuumSuur, c2110_Sm, c2120_Tkvm, c2130_Tk, c2140_Ttk" & vbCrLf &
                                     "   , c2150_Tmvm, c2160_TmMaar, c2170_Tm)" & vbCrLf &
-                                    "select T.ID, N'" & SqlText(Lines(1)) & "', N'" & SqlText(Lines(2)) & "', N'" & SqlText(Lines(3)) & "', N'" & SqlText(Lines(4)) & "', " & SqlNumber(Lines(5)) & vbCrLf &
-                                    "   , " & SqlNumber(Lines(6)) & ", N'" & SqlText(Lines(7)) & "', " & SqlNumber(Lines(8)) & ", " & SqlNumber(Lines(9)) & ", " & SqlNumber(Lines(10)) & vbCrLf &
-                                    "   , " & SqlNumber(Lines(11)) & ", " & SqlNumber(Lines(12)) & ", " & SqlNumber(Lines(13)) & ", " & SqlNumber(Lines(14)) & ", " & SqlNumber(Lines(15)) & vbCrLf &
-                                    "   , " & SqlNumber(Lines(16)) & ", " & SqlNumber(Lines(17)) & ", " & SqlNumber(Lines(18)) & vbCrLf &
+                                    "select T.ID, N'" & SqlText(Cols(1)) & "', N'" & SqlText(Cols(2)) & "', N'" & SqlText(Cols(3)) & "', N'" & SqlText(Cols(4)) & "', " & SqlNumber(Cols(5)) & vbCrLf &
+                                    "   , " & SqlNumber(Cols(6)) & ", N'" & SqlText(Cols(7)) & "', " & SqlNumber(Cols(8)) & ", " & SqlNumber(Cols(9)) & ", " & SqlNumber(Cols(10)) & vbCrLf &
+                                    "   , " & SqlNumber(Cols(11)) & ", " & SqlNumber(Cols(12)) & ", " & SqlNumber(Cols(13)) & ", " & SqlNumber(Cols(14)) & ", " & SqlNumber(Cols(15)) & vbCrLf &
+                                    "   , " & SqlNumber(Cols(16)) & ", " & SqlNumber(Cols(17)) & ", " & SqlNumber(Cols(18)) & vbCrLf &
                                     "from WPTSD_15 T with (nolock)" & vbCrLf &
                                     "where " & constr)
 
               End If
             End If
           Next
-          DestFileStr.Close()
+          SourceFileStr.Close()
           ' The source file is copied, not moved, so it stays in the folder and is loaded again on
           ' the next run. The copy replaces the .old file of an earlier run.
-          File.Copy(filePath2, filePath2 & ".old", True)
+          File.Copy(tsdFilePath, tsdFilePath & ".old", True)
         End If
       Next
-      sFileName = ""
 
 
     End If
@@ -362,18 +358,18 @@ Public Class TSDExp
     EndDOMElement(elNode4, 1)
     elNode1 = Nothing
     elNode2 = Nothing
-    ' tmpFields is reset here, so the person file holds only L1 and L2 records.
-    tmpFields = ""
+    ' tmpPersonFile is reset here, so the person file holds only L1 and L2 records.
+    tmpPersonFile = ""
     elNode5 = Nothing
     elNode7 = Nothing
 
     StartDOMElement(elNode4, elExpDoc, "tsd_L1_0", 1)
 
-    tmpUserID = ""
+    tmpPersonCode = ""
 
 
     ' Rows are sorted by identity code first because the loop below groups consecutive rows by
-    ' tmpUserID. A person whose rows were not adjacent would get a second tsd_L1_A_Isik element.
+    ' tmpPersonCode. A person whose rows were not adjacent would get a second tsd_L1_A_Isik element.
     ' Linked employee data takes precedence over the stored code and name, and an empty income
     ' code falls back to '10'.
     qObj = mSAFConnect.Parent.InitObject("select isnull(E.IdentityCode,L.c1000) as c1000_Kood, isnull(ltrim(E.FirstName+N' '+E.SurName),c1010) as c1010_Nimi" & vbCrLf &
@@ -404,15 +400,15 @@ Public Class TSDExp
           GoTo EndFunc
         End If
 
-        ' tmpFields gathers the person file text. The "#L1" tag is added in every mode, but the
+        ' tmpPersonFile gathers the person file text. The "#L1" tag is added in every mode, but the
         ' values follow it only in TSDPersons mode, and the text is written to disk only then.
-        tmpFields = tmpFields & "#L1"
+        tmpPersonFile = tmpPersonFile & "#L1"
         ' A change of identity code closes the previous person's vmList and person element before
         ' opening new ones. This works only because the query sorts by code.
-        If tmpUserID <> CStr(.Field("c1000_Kood")) Then
+        If tmpPersonCode <> CStr(.Field("c1000_Kood")) Then
 
 
-          If tmpUserID <> "" Then
+          If tmpPersonCode <> "" Then
 
             EndDOMElement(elNode3, 4)
             EndDOMElement(elNode2, 3)
@@ -425,7 +421,7 @@ Public Class TSDExp
           StartDOMElement(elNode3, elNode2, "vmList", 4)
 
 
-          tmpUserID = .Field("c1000_Kood")
+          tmpPersonCode = .Field("c1000_Kood")
         End If
 
         StartDOMElement(elNode6, elNode3, "tsd_L1_A_Vm", 5)
@@ -466,14 +462,14 @@ Public Class TSDExp
 
           ' The column order of this query is the person file format. Each non-text value becomes
           ' the next tab-separated column after "#L1", and the TSDGroup import reads the columns
-          ' back by position as Lines(1) to Lines(20). Adding, removing or reordering a non-text
+          ' back by position as Cols(1) to Cols(20). Adding, removing or reordering a non-text
           ' column here shifts every later column in that insert.
           If tmpTSDExportType = "TSDPersons" Then
             If SAFField.FType <> safText And Left(tmpField, 2) <> "ID" And Len(tmpField) > 6 And tmpField <> "SYS_FLAGS" Then
               ' Commas become dots because the import parses numbers with Val, which only accepts
               ' a dot, so "12,50" would be read back as 12. Memo values are written unchanged.
               ' Values must not contain a tab or CR LF, since the import splits on both.
-              tmpFields = tmpFields & vbTab & If(SAFField.FType = safMemo, CStr(.Field(tmpField)), Replace(CStr(.Field(tmpField)), ",", "."))
+              tmpPersonFile = tmpPersonFile & vbTab & If(SAFField.FType = safMemo, CStr(.Field(tmpField)), Replace(CStr(.Field(tmpField)), ",", "."))
             End If
           End If
         Next
@@ -505,16 +501,16 @@ Public Class TSDExp
 
         EndDOMElement(elNode6, 5)
 
-        tmpFields = tmpFields & vbCrLf
+        tmpPersonFile = tmpPersonFile & vbCrLf
         .NextRec()
       Loop
     End With
     qObj.Attributes(safObAttrClose) = True
     qObj = Nothing
 
-    ' The last person's elements are closed after the loop. tmpUserID stays empty when the query
+    ' The last person's elements are closed after the loop. tmpPersonCode stays empty when the query
     ' returned no rows, so nothing is closed then.
-    If tmpUserID <> "" Then
+    If tmpPersonCode <> "" Then
 
       EndDOMElement(elNode3, 4)
       EndDOMElement(elNode2, 3)
@@ -523,7 +519,7 @@ Public Class TSDExp
     End If
 
 
-    tmpUserID = ""
+    tmpPersonCode = ""
 
     ' B rows follow the same grouping by code and the same defaults as A rows, but they are not
     ' written to the person file.
@@ -551,10 +547,10 @@ Public Class TSDExp
           mErrText = mSAFConnect.Parent.Translate("IdentityCode") & mSAFConnect.Parent.Translate("Err_MustHaveaValue") & ": " & Trim(.Field("c1310_Nimi"))
           GoTo EndFunc
         End If
-        If tmpUserID <> CStr(.Field("c1300_Kood")) Then
+        If tmpPersonCode <> CStr(.Field("c1300_Kood")) Then
 
 
-          If tmpUserID <> "" Then
+          If tmpPersonCode <> "" Then
 
             EndDOMElement(elNode3, 4)
             EndDOMElement(elNode2, 3)
@@ -567,7 +563,7 @@ Public Class TSDExp
           StartDOMElement(elNode3, elNode2, "vmList", 4)
 
 
-          tmpUserID = .Field("c1300_Kood")
+          tmpPersonCode = .Field("c1300_Kood")
         End If
 
         StartDOMElement(elNode6, elNode3, "tsd_L1_B_Vm", 5)
@@ -621,7 +617,7 @@ Public Class TSDExp
     qObj.Attributes(safObAttrClose) = True
     qObj = Nothing
 
-    If tmpUserID <> "" Then
+    If tmpPersonCode <> "" Then
 
       EndDOMElement(elNode3, 4)
       EndDOMElement(elNode2, 3)
@@ -633,7 +629,7 @@ Public Class TSDExp
 
     StartDOMElement(elNode4, elExpDoc, "tsd_L2_0", 1)
 
-    tmpUserID = ""
+    tmpPersonCode = ""
 
 
     ' An empty WROECD code falls back to '120'. Work load and residence country come from the
@@ -659,15 +655,15 @@ Public Class TSDExp
       Do While Not .EOF
         ' The tag is appended before the code check. If the check fails, the export stops and the
         ' partial text is never written.
-        tmpFields = tmpFields & "#L2"
+        tmpPersonFile = tmpPersonFile & "#L2"
         If Trim(.Field("c2000_Kood")) = "" Then
           mErrText = mSAFConnect.Parent.Translate("IdentityCode") & mSAFConnect.Parent.Translate("Err_MustHaveaValue") & ": " & Trim(.Field("c2010_Nimi"))
           GoTo EndFunc
         End If
-        If tmpUserID <> CStr(.Field("c2000_Kood")) Then
+        If tmpPersonCode <> CStr(.Field("c2000_Kood")) Then
 
 
-          If tmpUserID <> "" Then
+          If tmpPersonCode <> "" Then
 
             EndDOMElement(elNode3, 4)
             EndDOMElement(elNode2, 3)
@@ -680,7 +676,7 @@ Public Class TSDExp
           StartDOMElement(elNode3, elNode2, "vmList", 4)
 
 
-          tmpUserID = .Field("c2000_Kood")
+          tmpPersonCode = .Field("c2000_Kood")
         End If
 
         StartDOMElement(elNode6, elNode3, "tsd_L2_A_Vm", 5)
@@ -698,25 +694,25 @@ Public Class TSDExp
           End If
 
           ' This is the same positional format as the L1 record. The #L2 insert reads it back as
-          ' Lines(1) to Lines(18), so the non-text columns of this query must stay in step with
+          ' Cols(1) to Cols(18), so the non-text columns of this query must stay in step with
           ' that insert.
           If tmpTSDExportType = "TSDPersons" Then
             If SAFField.FType <> safText And Left(tmpField, 2) <> "ID" And Len(tmpField) > 6 And tmpField <> "SYS_FLAGS" Then
-              tmpFields = tmpFields & vbTab & If(SAFField.FType = safMemo, CStr(.Field(tmpField)), Replace(CStr(.Field(tmpField)), ",", "."))
+              tmpPersonFile = tmpPersonFile & vbTab & If(SAFField.FType = safMemo, CStr(.Field(tmpField)), Replace(CStr(.Field(tmpField)), ",", "."))
             End If
           End If
         Next
 
         EndDOMElement(elNode6, 5)
 
-        tmpFields = tmpFields & vbCrLf
+        tmpPersonFile = tmpPersonFile & vbCrLf
         .NextRec()
       Loop
     End With
     qObj.Attributes(safObAttrClose) = True
     qObj = Nothing
 
-    If tmpUserID <> "" Then
+    If tmpPersonCode <> "" Then
 
       EndDOMElement(elNode3, 4)
       EndDOMElement(elNode2, 3)
@@ -725,7 +721,7 @@ Public Class TSDExp
     End If
 
 
-    tmpUserID = ""
+    tmpPersonCode = ""
 
     qObj = mSAFConnect.Parent.InitObject("select isnull(E.IdentityCode,L.c2300_Kood) as c2300_Kood, isnull(ltrim(E.FirstName+N' '+E.SurName),L.c2310_Nimi) as c2310_Nimi" & vbCrLf &
                                          "   , case when isnull(O.Code,L.c2320_ValiKood)=N'' then N'120' else isnull(O.Code,L.c2320_ValiKood) end as c2320_ValiKood" & vbCrLf &
@@ -750,10 +746,10 @@ Public Class TSDExp
           mErrText = mSAFConnect.Parent.Translate("IdentityCode") & mSAFConnect.Parent.Translate("Err_MustHaveaValue") & ": " & Trim(.Field("c2310_Nimi"))
           GoTo EndFunc
         End If
-        If tmpUserID <> CStr(.Field("c2300_Kood")) Then
+        If tmpPersonCode <> CStr(.Field("c2300_Kood")) Then
 
 
-          If tmpUserID <> "" Then
+          If tmpPersonCode <> "" Then
 
             EndDOMElement(elNode3, 4)
             EndDOMElement(elNode2, 3)
@@ -766,7 +762,7 @@ Public Class TSDExp
           StartDOMElement(elNode3, elNode2, "vmList", 4)
 
 
-          tmpUserID = .Field("c2300_Kood")
+          tmpPersonCode = .Field("c2300_Kood")
         End If
 
         StartDOMElement(elNode6, elNode3, "tsd_L2_B_Vm", 5)
@@ -798,7 +794,7 @@ Public Class TSDExp
     qObj.Attributes(safObAttrClose) = True
     qObj = Nothing
 
-    If tmpUserID <> "" Then
+    If tmpPersonCode <> "" Then
 
       EndDOMElement(elNode3, 4)
       EndDOMElement(elNode2, 3)
@@ -806,7 +802,7 @@ Public Class TSDExp
 
     End If
 
-    tmpUserID = ""
+    tmpPersonCode = ""
 
     ' Fund rows are matched by the declaration's year and month through WRTSD_15. The inner join
     ' on WPTSDL2_15 means the list appears only when the declaration has L2 rows. min() picks one
@@ -903,13 +899,13 @@ Public Class TSDExp
 
     StartDOMElement(elNode4, elExpDoc, "tsd_L3_0", 1)
 
-    ' Only the first L3 row is read, and its ID links the child tables below. KMaksjatkukuur stays
+    ' Only the first L3 row is read, and its ID links the child tables below. AnnexRowID stays
     ' 0 when there is no L3 row.
     qObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL3_15 L with (nolock) where L.IDWPTSD_15=" & ID)
 
     With qObj
       If Not .EOF Then
-        KMaksjatkukuur = .Field("ID")
+        AnnexRowID = .Field("ID")
         SAFFields = .Fields
         For Each SAFField In SAFFields
           tmpField = SAFField.Name
@@ -932,7 +928,7 @@ Public Class TSDExp
                                          "from WPTSDL3_2_15 L with (nolock)" & vbCrLf &
                                          "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                          "   inner join WRIncome I with (nolock) on I.ID=L.IDWRIncome" & vbCrLf &
-                                         "where L.IDWPTSDL3_15=" & KMaksjatkukuur & vbCrLf &
+                                         "where L.IDWPTSDL3_15=" & AnnexRowID & vbCrLf &
                                          "order by L.ID")
 
 
@@ -984,7 +980,7 @@ Public Class TSDExp
                                         vbTab & vbTab & vbTab & vbTab & "inner join GRCompany C with (nolock) on C.ID=R.IDGRCompany" & vbCrLf &
                                         vbTab & vbTab & vbTab & "where R.c3x72_Div<>0" & vbCrLf &
                                         vbTab & vbTab & vbTab & ") U on B.ID=U.IDWRTSD_15" & vbCrLf &
-                                        "where L.ID=" & KMaksjatkukuur & vbCrLf &
+                                        "where L.ID=" & AnnexRowID & vbCrLf &
                                         "order by U.[Type]")
 
     With qObj
@@ -1159,16 +1155,16 @@ nextField:
     StartDOMElement(elNode4, elExpDoc, "tsd_L6_0", 1)
 
     'Loen
-    KMaksjatkukuur = 0
+    AnnexRowID = 0
 
-    ' KMaksjatkukuur was reset to 0 just above, so a missing L6 row does not leave the L3 ID in
+    ' AnnexRowID was reset to 0 just above, so a missing L6 row does not leave the L3 ID in
     ' place for the child queries.
     qObj = mSAFConnect.Parent.InitObject("select top 1 L.* from WPTSDL6_15 L with (nolock) where L.IDWPTSD_15=" & ID)
 
     With qObj
 
       If Not .EOF Then
-        KMaksjatkukuur = .Field("ID")
+        AnnexRowID = .Field("ID")
         SAFFields = .Fields
         For Each SAFField In SAFFields
           tmpField = SAFField.Name
@@ -1185,7 +1181,7 @@ nextField:
     qObj.Attributes(safObAttrClose) = True
     qObj = Nothing
     'c6141_Kuu, c6142_Aasta, c6143_Summa
-    qObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL6_140_15 L with (nolock) where L.IDWPTSDL6_15=" & KMaksjatkukuur)
+    qObj = mSAFConnect.Parent.InitObject("select L.* from WPTSDL6_140_15 L with (nolock) where L.IDWPTSDL6_15=" & AnnexRowID)
 
     With qObj
       If Not .EOF Then
@@ -1223,7 +1219,7 @@ nextField:
     qObj = mSAFConnect.Parent.InitObject("select L.ID, C.RegNo as c6200_Kood, C.Name as c6210_Nimi, left(C.Country,2) as c6220_RiikKood, L.c6230_MSumma" & vbCrLf &
                                          "from WPTSDL6_200_15 L with (nolock)" & vbCrLf &
                                          "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
-                                         "where L.IDWPTSDL6_15=" & KMaksjatkukuur & vbCrLf &
+                                         "where L.IDWPTSDL6_15=" & AnnexRowID & vbCrLf &
                                          "order by L.ID")
 
     With qObj
@@ -1263,12 +1259,12 @@ nextField:
     If Not qObj.EOF Then
 
       StartDOMElement(elNode4, elExpDoc, "tsd_L7_0", 1)
-      KMaksjatkukuur = 0
+      AnnexRowID = 0
 
       With qObj
 
         If Not .EOF Then
-          KMaksjatkukuur = .Field("ID")
+          AnnexRowID = .Field("ID")
           SAFFields = .Fields
           For Each SAFField In SAFFields
             tmpField = SAFField.Name
@@ -1295,7 +1291,7 @@ nextField:
                                            "from WPTSDL7_100_15 L with (nolock)" & vbCrLf &
                                            "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                            "   inner join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                           "where L.IDWPTSDL7_15=" & KMaksjatkukuur & vbCrLf &
+                                           "where L.IDWPTSDL7_15=" & AnnexRowID & vbCrLf &
                                            "order by L.ID")
 
       With qObj
@@ -1334,7 +1330,7 @@ nextField:
                                            "from WPTSDL7_200_15 L with (nolock)" & vbCrLf &
                                            "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                            "   inner join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                           "where L.IDWPTSDL7_15=" & KMaksjatkukuur & vbCrLf &
+                                           "where L.IDWPTSDL7_15=" & AnnexRowID & vbCrLf &
                                            "   and L.c7250_Summa<>0" & vbCrLf &
                                            "order by L.ID")
 
@@ -1374,7 +1370,7 @@ nextField:
                                            "from WPTSDL7_200_15 L with (nolock)" & vbCrLf &
                                            "   inner join GRCompany C with (nolock) on C.ID=L.IDGRCompany" & vbCrLf &
                                            "   inner join WROECD O with (nolock) on O.ID=L.IDWROECD" & vbCrLf &
-                                           "where L.IDWPTSDL7_15=" & KMaksjatkukuur & vbCrLf &
+                                           "where L.IDWPTSDL7_15=" & AnnexRowID & vbCrLf &
                                            "   and L.c7212_LaenuSumma<>0" & vbCrLf &
                                            "order by L.ID")
       With qObj
@@ -1638,7 +1634,7 @@ TryAndSave:
       DestFile = New StreamWriter(DestFilePath)
       ' WriteLine adds one more CR LF after the last record's own. The import reads that as an
       ' empty line and ignores it.
-      DestFile.WriteLine(tmpFields)
+      DestFile.WriteLine(tmpPersonFile)
       DestFile.Close()
       mErrText = ""
 
@@ -1664,7 +1660,7 @@ ErrorExit:
       mSAFObj = Nothing
     End If
 
-    If Not DestFileStr Is Nothing Then DestFileStr.Close()
+    If Not SourceFileStr Is Nothing Then SourceFileStr.Close()
 
     If tmpTSDExportType = "TSDGroup" Then
       ' Rows loaded from .tsd files have no IDWRPerson. That is what lets these deletes remove the
