@@ -1,11 +1,12 @@
 Option Compare Text
 Imports Mellaria.SAF.ServFunctions
+Imports Mellaria.SAF.SAFTypeLibNET
 Module UIStrings
     Private strArray(,) As String
     Sub LoadSAFStrings()
         ' Columns 3 to 5 hold English, Estonian and Russian. SStr reads this array, so this must
         ' run first.
-        ReDim strArray(safStrings.str_Last, 5)
+        ReDim strArray(safStrings.str_Last, SAFLanguageEnum.Russian)
 
         Map_Str(safStrings.strTSDFileMask, "TSD File (*%s.xml)|*%s.xml",
                 "TSD aruanne (*%s.xml)|*%s.xml")
@@ -43,26 +44,26 @@ Module UIStrings
 
     Function SStr(ByVal sID As safStrings, ParamArray Params() As Object) As String
         Dim s_res As String = ""
-        ' Only IDs 1 to 9 are accepted, so str_First and str_Last give an empty string.
-        If sID > 0 AndAlso sID < 10 Then
-            If SAFLang >= 3 AndAlso SAFLang <= 5 Then
+        ' Only IDs between str_First and str_Last are accepted, so those two give an empty string.
+        If sID > safStrings.str_First AndAlso sID < safStrings.str_Last Then
+            If SAFLang >= SAFLanguageEnum.English AndAlso SAFLang <= SAFLanguageEnum.Russian Then
                 s_res = strArray(sID, SAFLang)
             End If
             ' Any other language value, or an empty entry, falls back to English.
-            If Len(s_res) = 0 Then s_res = strArray(sID, 3)
+            If Len(s_res) = 0 Then s_res = strArray(sID, SAFLanguageEnum.English)
             ' With no parameters the template keeps its %s markers.
             If UBound(Params) >= 0 Then
                 ' The pieces are joined with the parameters in order. A marker without a parameter
                 ' vanishes, and extra parameters go at the end. "TVL (*%s.xml)|*%s.xml" with ""
                 ' and "" gives "TVL (*.xml)|*.xml".
-                Dim Names() As String = (Split(s_res, "%s", Compare:=CompareMethod.Text))
+                Dim Pieces() As String = Split(s_res, "%s", Compare:=CompareMethod.Text)
                 s_res = ""
                 Dim ic As Integer
                 Dim iParams As Integer = UBound(Params)
-                If UBound(Names) > iParams Then iParams = UBound(Names)
+                If UBound(Pieces) > iParams Then iParams = UBound(Pieces)
                 For ic = 0 To iParams
-                    If ic <= UBound(Names) Then
-                        s_res &= Names(ic)
+                    If ic <= UBound(Pieces) Then
+                        s_res &= Pieces(ic)
                     End If
                     If ic <= UBound(Params) Then s_res &= Convert.ToString(Params(ic))
                 Next
@@ -77,11 +78,11 @@ Module UIStrings
     Private Sub Map_Str(ByRef sID As safStrings, ByRef s_Eng As String, ByRef s_Est As String,
                         Optional ByRef s_Rus As String = "")
 
-        strArray(sID, 3) = s_Eng
+        strArray(sID, SAFLanguageEnum.English) = s_Eng
         ' An empty translation falls back to English. No call passes Russian, so column 5 repeats
         ' English.
-        strArray(sID, 4) = If(Len(s_Est) > 0, s_Est, s_Eng)
-        strArray(sID, 5) = If(Len(s_Rus) > 0, s_Rus, s_Eng)
+        strArray(sID, SAFLanguageEnum.Estonian) = If(Len(s_Est) > 0, s_Est, s_Eng)
+        strArray(sID, SAFLanguageEnum.Russian) = If(Len(s_Rus) > 0, s_Rus, s_Eng)
     End Sub
 
 End Module
